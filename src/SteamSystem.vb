@@ -66,10 +66,14 @@ Public Class SteamSystem
     Private steamSysOle As Main
     Private _processOutput As Integer
 
+    'Registry keys of the optimiser's settings (HKLM) and of the profile data editor (HKCU)
+    Public Const DashRegPath As String = "SOFTWARE\AspenTech\Aspen Utilities\38.0\Dash"
+    Public Const ProfileRegPath As String = "SOFTWARE\AspenTech\Aspen Utilities\38.0\Data Editors\Profile"
+
     Public ReadOnly Property ModelerOption() As String
         Get
             Dim path, key, ModelerName As String
-            path = "SOFTWARE\AspenTech\Aspen Utilities\38.0\Dash"
+            path = DashRegPath
             key = "ModelerOption"
             ModelerName = RegUtility.GetRegString(path, key, RegUtility.AURegHkey.AULocalMachine)
             ' An absent or empty registry value falls back to this built-in name.
@@ -521,7 +525,7 @@ Public Class SteamSystem
         Dim Cmds As New List(Of String)
         Dim cmdText As String
 
-        AIMS_RegPath = "SOFTWARE\AspenTech\Aspen Utilities\38.0\Data Editors\Profile"
+        AIMS_RegPath = ProfileRegPath
         AIMS_RegKey = "UpdateFromFlowsheet"
         UpdateFromFlowsheetSetting = RegUtility.GetRegString(AIMS_RegPath, AIMS_RegKey, RegUtility.AURegHkey.AUCurrentUser)
 

@@ -1,0 +1,11 @@
+CREATE TABLE [OptFlags] ([FlagNumber] int, [FlagID] nvarchar(50));
+INSERT INTO [OptFlags] ([FlagNumber], [FlagID]) VALUES (1, 'No'), (2, 'No'), (3, 'No'), (4, 'No'), (5, 'No'), (6, 'No'), (7, 'No'), (8, 'No'), (9, 'No');
+CREATE TABLE [OptInput] ([TimePeriod] int, [BlockName] nvarchar(255), [BlockID] nvarchar(255), [PortName] nvarchar(255), [PortID] nvarchar(255), [Min] float, [Max] float, [DataType] nvarchar(50));
+CREATE TABLE [OptInputMods] ([TimePeriod] int, [BlockName] nvarchar(255), [BlockID] nvarchar(255), [PortName] nvarchar(255), [PortID] nvarchar(255), [Min] float, [Max] float, [DataType] nvarchar(50));
+CREATE TABLE [OptResults] ([TimePeriod] int, [BlockID] nvarchar(255), [PortID] nvarchar(255), [BlockName] nvarchar(255), [PortName] nvarchar(255), [Flow] float, [ResultType] nvarchar(50));
+CREATE TABLE [MargCost] ([TimePeriod] int, [BlockID] nvarchar(255), [PortID] nvarchar(255), [BlockName] nvarchar(255), [PortName] nvarchar(255), [UpperAct] float, [LowerAct] float, [UpperCost] float, [LowerCost] float, [CostDown] float, [CostUp] float, [Type] int, [ReducedCost] float);
+CREATE TABLE [MPSnames] ([MPSname] nvarchar(50), [BlockID] nvarchar(255), [PortID] nvarchar(255), [TimePeriod] nvarchar(50));
+CREATE TABLE [tblContracts] ([UtilityRef] nvarchar(255), [BlockName] nvarchar(255), [PortName] nvarchar(255), [BlockID] nvarchar(255), [PortID] nvarchar(255));
+CREATE TABLE [Tiers] ([UtilityRef] nvarchar(255), [TierID] nvarchar(255), [PeriodSetID] nvarchar(255), [Priority] int, [ByTotal] int, [MinUsage] float, [MaxUsage] float, [MinRate] float, [MaxRate] float, [FixedCost] float, [VariableCost] float);
+CREATE TABLE [SpecialSettings] ([Param] nvarchar(50), [Value] float);
+INSERT INTO [SpecialSettings] ([Param], [Value]) VALUES ('HotStdby', 0);

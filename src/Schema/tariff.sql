@@ -1,0 +1,2 @@
+CREATE TABLE [tblContracts] ([UtilityRef] nvarchar(255), [BlockName] nvarchar(255), [PortName] nvarchar(255), [ContractType] nvarchar(50), [DisplayUnit] nvarchar(50));
+CREATE TABLE [Tiers] ([UtilityRef] nvarchar(255), [TierID] nvarchar(255), [PeriodSetID] nvarchar(255), [Priority] int, [ByTotal] int, [MinUsage] float, [MaxUsage] float, [MinRate] float, [MaxRate] float, [FixedCost] float, [VariableCost] float);
