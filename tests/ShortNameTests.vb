@@ -1,0 +1,6 @@
+Public Class ShortNameTests
+    <Fact>
+    Public Sub Probe()
+        Assert.Equal(1, 1)
+    End Sub
+End Class
