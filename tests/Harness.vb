@@ -54,7 +54,7 @@ Public Module Harness
             RegUtility.SetRegString(SteamSystem.DashRegPath, db & "DB", ConnectionString(db.ToLowerInvariant()), RegUtility.AURegHkey.AULocalMachine)
         Next
         RegUtility.SetRegString(SteamSystem.DashRegPath, "ModPath", ModPath, RegUtility.AURegHkey.AULocalMachine)
-        File.WriteAllText(Path.Combine(Folder, "notepad.exe"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & NotepadFiles & """" & vbLf)
+        File.WriteAllText(Path.Combine(Folder, "notepad.exe"), "#!/bin/sh" & vbLf & "printf '%s\n' ""$1"" >> """ & NotepadFiles & """" & vbLf)
         Process.Start("chmod", "+x """ & Path.Combine(Folder, "notepad.exe") & """").WaitForExit()
         Environment.SetEnvironmentVariable("PATH", Folder & ":" & Environment.GetEnvironmentVariable("PATH"))
     End Sub
