@@ -72,6 +72,7 @@ Public Class FlowsheetDataTests
         steam.MultiPeriodRunMode = "Range"
         plugin.SetGlobals()
         plugin.SetGlobals()
+        Assert.Empty(Messages(plugin))
         Assert.Equal({"1|Cost", "2|Yes", "3|No", "4|Yes", "5|Yes", "6|Yes", "7|No", "8|No", "9|No", "10|Range"}, Rows("interface", "select * from OptFlags order by FlagNumber"))
     End Sub
 

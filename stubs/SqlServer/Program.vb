@@ -408,19 +408,7 @@ Friend Class TdsConnection
                     Case &H6D * 16 + 8 : Return BitConverter.ToDouble(data, pos - 8)
                     Case Else : Return data(pos - 1) <> 0
                 End Select
-            Case &H6A, &H6C 'DECIMALN, NUMERICN
-                Dim scale As Integer = data(pos + 2)
-                pos += 3
-                Dim length As Integer = data(pos)
-                pos += 1 + length
-                If length = 0 Then Return DBNull.Value
-                Dim magnitude As Decimal = 0
-                For i As Integer = length - 1 To 1 Step -1
-                    magnitude = magnitude * 256 + data(pos - length + i)
-                Next
-                Return CDbl(magnitude / CDec(10 ^ scale)) * If(data(pos - length) = 0, -1, 1)
-            Case &HE7, &HEF, &HA7, &HAF 'NVARCHAR, NCHAR, VARCHAR, CHAR
-                Dim unicode As Boolean = type = &HE7 OrElse type = &HEF
+            Case &HE7 'NVARCHAR
                 Dim maxLength As Integer = BitConverter.ToUInt16(data, pos)
                 pos += 2 + 5
                 Dim bytes() As Byte
@@ -434,14 +422,7 @@ Friend Class TdsConnection
                     pos += length
                 End If
                 If bytes Is Nothing Then Return DBNull.Value
-                Return If(unicode, Encoding.Unicode, Encoding.GetEncoding(1252)).GetString(bytes)
-            Case &H63, &H23 'NTEXT, TEXT
-                pos += 4 + 5
-                Dim length As Integer = BitConverter.ToInt32(data, pos)
-                pos += 4
-                If length < 0 Then Return DBNull.Value
-                pos += length
-                Return If(type = &H63, Encoding.Unicode, Encoding.GetEncoding(1252)).GetString(data, pos - length, length)
+                Return Encoding.Unicode.GetString(bytes)
             Case Else
                 Throw New NotSupportedException(String.Format("Parameter type 0x{0:X2} is not supported", type))
         End Select
