@@ -1,8 +1,8 @@
 ' Stand-in for Microsoft SQL Server, which cannot be had here. It listens on 127.0.0.1, speaks as
 ' much of the TDS protocol as SqlClient needs for the plug-in's statements (pre-login, login,
 ' MARS framing, SQL batches and sp_executesql calls) and hands every statement to SQLite as it
-' is. The database that a login names is the file <data folder>/<name>.db, created from
-' <schema folder>/<name>.sql the first time it is asked for.
+' is. The database that a login names is the file <data folder>/<name>.db. When it starts, it
+' makes each database of <schema folder>/<name>.sql that has no tables yet from that script.
 Imports System.Globalization
 Imports System.IO
 Imports System.Net
@@ -14,7 +14,6 @@ Imports Mono.Data.Sqlite
 Module Program
 
     Private dataFolder, schemaFolder As String
-    Private ReadOnly createLock As New Object
 
     Sub Main(ByVal args() As String)
         If args.Length <> 3 Then
@@ -24,6 +23,18 @@ Module Program
         dataFolder = args(1)
         schemaFolder = args(2)
         Directory.CreateDirectory(dataFolder)
+        For Each script As String In Directory.GetFiles(schemaFolder, "*.sql")
+            Using conn As SqliteConnection = OpenDatabase(Path.GetFileNameWithoutExtension(script)),
+                  count As New SqliteCommand("SELECT count(*) FROM sqlite_master", conn)
+                If CLng(count.ExecuteScalar()) = 0 Then
+                    For Each statement As String In SplitStatements(IO.File.ReadAllText(script))
+                        Using command As New SqliteCommand(statement, conn)
+                            command.ExecuteNonQuery()
+                        End Using
+                    Next
+                End If
+            End Using
+        Next
         Dim listener As New TcpListener(IPAddress.Loopback, CInt(args(0)))
         listener.Start()
         Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:{0}", args(0))
@@ -35,24 +46,15 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' Opens the SQLite file of a database, creating it from its schema script the first time.
+    ''' Opens the SQLite file of a database.
     ''' </summary>
     Friend Function OpenDatabase(ByVal name As String) As SqliteConnection
-        Dim file As String = Path.Combine(dataFolder, name & ".db")
-        SyncLock createLock
-            Dim isNew As Boolean = Not IO.File.Exists(file)
-            Dim conn As New SqliteConnection("Data Source=" & file)
-            conn.Open()
-            Dim script As String = Path.Combine(schemaFolder, name & ".sql")
-            Dim statements As New List(Of String) From {"PRAGMA busy_timeout=10000"}
-            If isNew AndAlso IO.File.Exists(script) Then statements.AddRange(SplitStatements(IO.File.ReadAllText(script)))
-            For Each statement As String In statements
-                Using command As New SqliteCommand(statement, conn)
-                    command.ExecuteNonQuery()
-                End Using
-            Next
-            Return conn
-        End SyncLock
+        Dim conn As New SqliteConnection("Data Source=" & Path.Combine(dataFolder, name & ".db"))
+        conn.Open()
+        Using command As New SqliteCommand("PRAGMA busy_timeout=10000", conn)
+            command.ExecuteNonQuery()
+        End Using
+        Return conn
     End Function
 
     ''' <summary>
