@@ -6,7 +6,7 @@ Imports AUPOptimizer
 
 Module Program
 
-    Private Const Usage As String = "usage: Host.exe [--hidden] settings|diagnostics|optimise|prepare|range N|transfer|output P|globals|equipment|editor|shortname NAME..."
+    Private Const Usage As String = "usage: Host.exe [--hidden] settings|diagnostics|optimise|prepare|range N|transfer|output P|globals OBJECTIVE MODE|equipment|editor|shortname NAME..."
 
     Function Main(ByVal args() As String) As Integer
         Dim app As New HostApplication()
@@ -40,7 +40,10 @@ Module Program
                 Case "output"
                     steam.ProcessOutput(CShort(words(1)))
                     PrintFlowVars(steam)
-                Case "globals" : plugin.SetGlobals()
+                Case "globals"
+                    steam.OptObj = words(1)
+                    steam.MultiPeriodRunMode = words(2)
+                    plugin.SetGlobals()
                 Case "equipment"
                     plugin.PopulateEquipmentMap()
                     For Each kv As KeyValuePair(Of String, List(Of PropertyRecord)) In steam.Equipments
@@ -85,10 +88,17 @@ Module Program
     End Function
 
     ''' <summary>
-    ''' Two unit blocks with their ports and flow variables, a stream, and one specification
-    ''' equation of Boiler1 on its plant data Frac.
+    ''' Two unit blocks with their ports and flow variables, a stream, one specification
+    ''' equation of Boiler1 on its plant data Frac, and the global settings.
     ''' </summary>
     Private Sub FillFlowsheet(ByVal steam As SteamSystem)
+        steam.OptObj = "MinimiseCost"
+        steam.MultiPeriodRunMode = "Range"
+        steam.HotStandBy = "No"
+        steam.StartupShutdown = "No"
+        steam.ACMInit = "Yes"
+        steam.StartupShutdownForbidden = "No"
+        steam.FlowsheetUpdateOption = "Full Update"
         For Each block As String() In {New String() {"Boiler1", "Boiler", "Fuel", "Steam", "Frac"}, New String() {"Turbine1", "Turbine", "Steam", "Power"}}
             Dim unit As New UnitBlock With {.BlockName = block(0), .BlockID = block(0), .BlockPath = block(0), .BlockType = block(1), .nSegs = 1, .InOptInput = True}
             For Each port As String In block.Skip(2)
