@@ -22,7 +22,8 @@ Public Class TestApp
 End Class
 
 ''' <summary>
-''' One SQL Server stand-in for the run, on a free port with a temporary data folder; the
+''' One SQL Server stand-in for the run, on a free port with a temporary data folder (the
+''' README's test command stops it and removes the folder when the run ends); the
 ''' plug-in's settings in the registry (the run's own, see tests/run.sh); a Notepad that notes
 ''' the files it is given; and, for each test, a plug-in on emptied databases.
 ''' </summary>
@@ -46,10 +47,6 @@ Public Module Harness
             Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServer.exe"), port, Path.Combine(Folder, "data"), Schema)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         server.StandardOutput.ReadLine()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
-                                                            server.Kill()
-                                                            Directory.Delete(Folder, True)
-                                                        End Sub
         For Each db As String In {"Interface", "Profile", "Tariff"}
             RegUtility.SetRegString(SteamSystem.DashRegPath, db & "DB", ConnectionString(db.ToLowerInvariant()), RegUtility.AURegHkey.AULocalMachine)
         Next
