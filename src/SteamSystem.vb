@@ -403,47 +403,53 @@ Public Class SteamSystem
             cnProfile.Close()
             DeleteProfile = String.Empty
         Else
-            objDataReader.Read()
-            Dim Legend As String = objDataReader.Item("Legend").ToString
-            Dim units As String = objDataReader.Item("UnitsId").ToString
-
-            Stmt = "select * from tblAreas where ID=@AreaID"
-            Dim objCmd2 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnProfile)
-            objCmd2.Parameters.AddWithValue("@AreaID", objDataReader.Item("AreaName"))
-
-            Dim objDataReader2 As SqlClient.SqlDataReader = objCmd2.ExecuteReader
-            objDataReader2.Read()
-            Dim areaName As String = objDataReader2.Item("AreaName").ToString
-            Dim Min As Double
-            Dim Max As Double
-
-            Stmt = String.Format("select * from tblAvailabilityProfileValues where AvailabilityVarId='{0}.{1}.A1'", SqlText(blockName), SqlText(portName))
-            Dim objCmd3 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnProfile)
-            objDataReader = objCmd3.ExecuteReader
-            ' Minimum and maximum come from the first availability period when one exists,
-            ' otherwise from the first demand period.
-            If objDataReader.HasRows Then
+            Try
                 objDataReader.Read()
-                Min = CDbl(objDataReader.Item("AvailabilityMin"))
-                Max = CDbl(objDataReader.Item("AvailabilityMax"))
-            Else
-                'select from demand
-                Stmt = String.Format("select * from tblDemandProfileValues where DemandProfileVarId='{0}.{1}.D1'", SqlText(blockName), SqlText(portName))
-                Dim objCmd4 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnProfile)
-                objDataReader = objCmd4.ExecuteReader
-                objDataReader.Read()
-                Min = CDbl(objDataReader.Item("DemandMin"))
-                Max = CDbl(objDataReader.Item("DemandMax"))
-            End If
+                Dim Legend As String = objDataReader.Item("Legend").ToString
+                Dim units As String = objDataReader.Item("UnitsId").ToString
 
-            sbError.AppendLine("Delete profile...")
-            sbError.AppendLine(String.Format("Block Name: {0}, Port Name: {1}, Legend: {2}, Area: {3}, Units: {4}, Min: {5}, Max: {6}", blockName, portName, Legend, areaName, units, Min, Max))
+                Stmt = "select * from tblAreas where ID=@AreaID"
+                Dim objCmd2 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnProfile)
+                objCmd2.Parameters.AddWithValue("@AreaID", objDataReader.Item("AreaName"))
+                objDataReader.Close()
 
-            cnProfile.Close()
+                Dim objDataReader2 As SqlClient.SqlDataReader = objCmd2.ExecuteReader
+                objDataReader2.Read()
+                Dim areaName As String = objDataReader2.Item("AreaName").ToString
+                objDataReader2.Close()
+                Dim Min As Double
+                Dim Max As Double
+
+                Stmt = String.Format("select * from tblAvailabilityProfileValues where AvailabilityVarId='{0}.{1}.A1'", SqlText(blockName), SqlText(portName))
+                Dim objCmd3 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnProfile)
+                objDataReader = objCmd3.ExecuteReader
+                ' Minimum and maximum come from the first availability period when one exists,
+                ' otherwise from the first demand period.
+                If objDataReader.HasRows Then
+                    objDataReader.Read()
+                    Min = CDbl(objDataReader.Item("AvailabilityMin"))
+                    Max = CDbl(objDataReader.Item("AvailabilityMax"))
+                Else
+                    objDataReader.Close()
+                    'select from demand
+                    Stmt = String.Format("select * from tblDemandProfileValues where DemandProfileVarId='{0}.{1}.D1'", SqlText(blockName), SqlText(portName))
+                    Dim objCmd4 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnProfile)
+                    objDataReader = objCmd4.ExecuteReader
+                    objDataReader.Read()
+                    Min = CDbl(objDataReader.Item("DemandMin"))
+                    Max = CDbl(objDataReader.Item("DemandMax"))
+                End If
+
+                sbError.AppendLine("Delete profile...")
+                sbError.AppendLine(String.Format("Block Name: {0}, Port Name: {1}, Legend: {2}, Area: {3}, Units: {4}, Min: {5}, Max: {6}", blockName, portName, Legend, areaName, units, Min, Max))
+
+            Finally
+                cnProfile.Close()
+            End Try
 
             SqlUtility.ExecuteCommand(String.Format("delete from tblEquipmentProperties where EquipmentID='{0}' and PortName='{1}'", SqlText(blockName), SqlText(portName)), cnProfile)
             SqlUtility.ExecuteCommand(String.Format("delete from tblDemandVarMap where ID like'{0}.{1}.D1'", SqlText(blockName), SqlText(portName)), cnProfile)
-            SqlUtility.ExecuteCommand(String.Format("delete from tblDemandProfileValues where DemandProfileVarId like'{0}.%{1}.D1'", SqlText(blockName), SqlText(portName)), cnProfile)
+            SqlUtility.ExecuteCommand(String.Format("delete from tblDemandProfileValues where DemandProfileVarId like'{0}.{1}.D1'", SqlText(blockName), SqlText(portName)), cnProfile)
             SqlUtility.ExecuteCommand(String.Format("delete from tblAvailVarMap where ID like'{0}.{1}.A1'", SqlText(blockName), SqlText(portName)), cnProfile)
             SqlUtility.ExecuteCommand(String.Format("delete from tblAvailabilityProfileValues where AvailabilityVarId like'{0}.{1}.A1'", SqlText(blockName), SqlText(portName)), cnProfile)
 
@@ -479,6 +485,7 @@ Public Class SteamSystem
 
             sbError.AppendLine("Delete contract...")
             sbError.AppendLine(String.Format("Contract Name: {0}, Block Name: {1}, Port Name: {2}, Contract Type: {3}, Units: {4}", ctrctName, blockName, portName, ctrctType, units))
+            objDataReader.Close()
 
             Stmt = String.Format("select * from Tiers where UtilityRef='{0}'", SqlText(ctrctName))
             Dim objCmd2 As SqlClient.SqlCommand = New SqlClient.SqlCommand(Stmt, cnTariff)

@@ -57,7 +57,7 @@ Public Module Harness
     End Sub
 
     Public Function ConnectionString(ByVal db As String) As String
-        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=tests;Password=tests;MultipleActiveResultSets=True", port, db)
+        Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog={1};User ID=tests;Password=tests", port, db)
     End Function
 
     ''' <summary>

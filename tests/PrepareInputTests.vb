@@ -31,7 +31,8 @@ Public Class PrepareInputTests
              "insert into tblContracts values('C1','Gone','P1',null,null),('C2','B1','Nope',null,null);" &
              "insert into Tiers values('C1','T1','PS1',1,0,0,100,5,50,10,2)")
         Exec("profile", "insert into tblEquipmentProperties values('Gone','P1',107,'Gone flow','t/h',1);insert into tblAreas values(1,'North');" &
-             "insert into tblAvailabilityProfileValues values('Gone.P1.A1',1,9);insert into tblAvailVarMap values('Gone.P1.A1')")
+             "insert into tblAvailVarMap values('Gone.P1.A1');" &
+             "insert into tblDemandProfileValues values('Gone.P1.D1',1,9),('Gone.XP1.D1',2,8)")
         Exec("tariff", "insert into tblContracts values('C1','Gone','P1','Supply','t/h');insert into Tiers values('C1','T1','PS1',1,0,0,100,5,50,10,2)")
         steam.PrepareInput()
         Dim nl As String = Environment.NewLine
@@ -43,6 +44,7 @@ Public Class PrepareInputTests
                       "Tier Name: T1, Legend: PS1, Priority: 1, Min: 0, Max: 100, Fixed Cost: 10, Variable Cost: 2" & nl,
                       "Port Nope of Block B1 in tblContracts cost data does not exist in the flowsheet"}, steam.ErrorList)
         Assert.Empty(Rows("profile", "select EquipmentID from tblEquipmentProperties union all select AvailabilityVarId from tblAvailabilityProfileValues union all select ID from tblAvailVarMap"))
+        Assert.Equal({"Gone.XP1.D1"}, Rows("profile", "select DemandProfileVarId from tblDemandProfileValues"))
         Assert.Empty(Rows("tariff", "select UtilityRef from tblContracts union all select UtilityRef from Tiers"))
         Assert.Empty(Rows("interface", "select * from Tiers"))
         Assert.Equal({"C1|Gone|P1||", "C2|B1|Nope|B1|Error"}, Rows("interface", "select * from tblContracts"))
