@@ -1238,11 +1238,11 @@ Public Class SteamSystem
                         strOldFracEnter = ParseVariables.Item(key)
                         key = String.Format("{0}.{1}.{2}", BlockName, strOldFracEnter, i)
 
-                        ' A placeholder with no value for this block and period silently keeps the
-                        ' value left from the previous lookup, which is 0 before the first hit.
+                        ' A placeholder with no value for this block and period takes 0.
                         If PDValue.ContainsKey(key) Then
                             dblValue = PDValue(key)
-
+                        Else
+                            dblValue = 0
                         End If
 
                         dblValueStr = dblValue.ToString(CultureInfo.InvariantCulture)

@@ -24,6 +24,19 @@ Public Class PrepareInputTests
     End Sub
 
     <Fact>
+    Public Sub PrepareInput_SolvesAPlaceholderWithNoPlantDataInThePeriodAsZero()
+        Dim steam As SteamSystem = NewPlugin().SteamSystem
+        Exec("interface", "insert into OptInput values(1,'Plength',null,'None',null,1,1,'Length'),(1,'NumPeriods',null,'None',null,2,2,'NumPeriods')," &
+             "(1,'B1',null,'Frac',null,0.35,0.35,'PData')")
+        steam.PortNames("Frac") = "Frac"
+        steam.ParseLHS("B1.Spec") = "P2"
+        steam.ParseEqns("B1.Spec.1") = "Frac*100"
+        steam.ParseVariables("B1.Spec.1") = "Frac"
+        steam.PrepareInput()
+        Assert.Equal({"1|35", "2|0"}, Rows("interface", "select TimePeriod, Max from OptInput where DataType='ConsVal' order by TimePeriod"))
+    End Sub
+
+    <Fact>
     Public Sub PrepareInput_ListsRowsNotInTheFlowsheet_AndDeletesTheMissingBlocksProfileAndContract()
         Dim steam As SteamSystem = NewPlugin().SteamSystem
         Exec("interface", "insert into OptInput values(1,'Plength',null,'None',null,1,1,'Length'),(1,'NumPeriods',null,'None',null,1,1,'NumPeriods')," &
