@@ -17,7 +17,7 @@ Public Class UserException
 	End Sub
 
 	Public Sub New(ByVal Message As String)
-		Me.New()
+		MyBase.New(Message)
 		errorMsg = Message
 	End Sub
 
@@ -155,7 +155,7 @@ Public Class OptDlg
 			FileSystem.Rename(newLogFilePath, logFilePath)
 		Catch ex As Exception
 			If Not steamSysOle.AUIsVisible Then
-				Throw New UserException
+				Throw New UserException(ex.Message)
 			Else
 				MsgBox(ex.Message)
 			End If

@@ -168,6 +168,7 @@ Public Class SteamSystem
                 sError = "Error during optimisation:" & ex.Message
                 If steamSysOle.AUIsVisible Then
                     MsgBox(sError)
+                    i = 99
                 Else
                     steamSysOle.SetErrorString(sError)
                     Throw New UserException()
@@ -586,17 +587,20 @@ Public Class SteamSystem
             SqlUtility.InterfaceDBConn.Open()
 
 
-            Dim reader As SqlClient.SqlDataReader = command.ExecuteReader()
-            If reader.HasRows Then
-                reader.Read()
-                ' Reads the second column as a Double, so the column order of SpecialSettings must
-                ' keep Value in that position.
-                .HotStandby = reader.GetDouble(1)
-            Else
-                MsgBox("No rows With cloumn Param=""HotStdby"" found.")
-            End If
-            reader.Close()
-            SqlUtility.InterfaceDBConn.Close()
+            Try
+                Dim reader As SqlClient.SqlDataReader = command.ExecuteReader()
+                If reader.HasRows Then
+                    reader.Read()
+                    ' Reads the second column as a Double, so the column order of SpecialSettings must
+                    ' keep Value in that position.
+                    .HotStandby = reader.GetDouble(1)
+                Else
+                    MsgBox("No rows With cloumn Param=""HotStdby"" found.")
+                End If
+                reader.Close()
+            Finally
+                SqlUtility.InterfaceDBConn.Close()
+            End Try
 
         End With
         ' On Cancel, nothing changes: not the fields, the registry or the database.
