@@ -64,7 +64,6 @@ Public Class SteamSystem
     Public TerminateRun As Boolean = False
 
     Private steamSysOle As Main
-    Private _processOutput As Integer
 
     'Registry keys of the optimiser's settings (HKLM) and of the profile data editor (HKCU)
     Public Const DashRegPath As String = "SOFTWARE\AspenTech\Aspen Utilities\38.0\Dash"
@@ -72,10 +71,8 @@ Public Class SteamSystem
 
     Public ReadOnly Property ModelerOption() As String
         Get
-            Dim path, key, ModelerName As String
-            path = DashRegPath
-            key = "ModelerOption"
-            ModelerName = RegUtility.GetRegString(path, key, RegUtility.AURegHkey.AULocalMachine)
+            Dim ModelerName As String
+            ModelerName = RegUtility.GetRegString(DashRegPath, "ModelerOption", RegUtility.AURegHkey.AULocalMachine)
             ' An absent or empty registry value falls back to this built-in name.
             If ModelerName = String.Empty Then ModelerName = "MOSEL"
             Return ModelerName
@@ -316,14 +313,14 @@ Public Class SteamSystem
             ' Only the first missing setting is reported. A missing period count is flagged only
             ' once a period length exists.
             If hasPeriodLength = False Then
-                es = String.Format("Undefined optimisation period length, please transfer profile data")
+                es = "Undefined optimisation period length, please transfer profile data"
                 ErrorList.Add(es)
             ElseIf hasPeriodNum = False Then
-                es = String.Format("The number of optimisation periods is undefined, please transfer profile data")
+                es = "The number of optimisation periods is undefined, please transfer profile data"
                 ErrorList.Add(es)
             End If
         Else
-            es = String.Format("No profile data has been transferred for optimisation")
+            es = "No profile data has been transferred for optimisation"
             ErrorList.Add(es)
         End If
         SqlUtility.ExecuteCommands(updateStmts, SqlUtility.InterfaceDBConn)
@@ -658,15 +655,15 @@ Public Class SteamSystem
             cmdText = String.Format(CultureInfo.InvariantCulture, "UPDATE [SpecialSettings] Set [Value]='{0}' WHERE [Param]='HotStdby'", OptDialog.HotStandby)
 
             Cmds.Add(cmdText)
-            cmdText = (String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=2", IIf(OptDialog.DoStandBy, "Yes", "No")))
+            cmdText = String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=2", IIf(OptDialog.DoStandBy, "Yes", "No"))
             Cmds.Add(cmdText)
-            cmdText = (String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=3", IIf(OptDialog.DoStartStop, "Yes", "No")))
+            cmdText = String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=3", IIf(OptDialog.DoStartStop, "Yes", "No"))
             Cmds.Add(cmdText)
-            cmdText = (String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=7", IIf(OptDialog.DoErrorCheck, "Yes", "No")))
+            cmdText = String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=7", IIf(OptDialog.DoErrorCheck, "Yes", "No"))
             Cmds.Add(cmdText)
-            cmdText = (String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=4", IIf(OptDialog.StartStopFromFlowsheet, "Yes", "No")))
+            cmdText = String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=4", IIf(OptDialog.StartStopFromFlowsheet, "Yes", "No"))
             Cmds.Add(cmdText)
-            cmdText = (String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=9", IIf(OptDialog.StartStopForbidden, "Yes", "No")))
+            cmdText = String.Format("UPDATE [OptFlags] Set [FlagID]='{0}' WHERE [FlagNumber]=9", IIf(OptDialog.StartStopForbidden, "Yes", "No"))
             Cmds.Add(cmdText)
             SqlUtility.ExecuteCommands(Cmds, SqlUtility.InterfaceDBConn)
         End If
@@ -753,8 +750,8 @@ Public Class SteamSystem
         For Each item In colInputs.Values
             ' The insert is positional, so OptInput must keep the column order TimePeriod,
             ' BlockName, BlockID, PortName, PortID, Min, Max, DataType.
-            cmdText = (String.Format(CultureInfo.InvariantCulture, "insert into [OptInput] values({0},'{1}','{2}','{3}','{4}',{5},{6},'{7}')",
-                         item.TimePeriod, SqlText(item.BlockName), SqlText(item.BlockID), SqlText(item.PortName), SqlText(item.PortID), item.MinVal, item.MaxVal, SqlText(item.DataType)))
+            cmdText = String.Format(CultureInfo.InvariantCulture, "insert into [OptInput] values({0},'{1}','{2}','{3}','{4}',{5},{6},'{7}')",
+                         item.TimePeriod, SqlText(item.BlockName), SqlText(item.BlockID), SqlText(item.PortName), SqlText(item.PortID), item.MinVal, item.MaxVal, SqlText(item.DataType))
 
             Cmds.Add(cmdText)
         Next
@@ -844,23 +841,21 @@ Public Class SteamSystem
 
         Dim ACMVar As ACMVar
 
-        Dim t1 As Long
+        Dim transferResult As Long
         ' The value is passed by reference and replaced by the transfer result. 1 means the data
         ' was out of date and 2 means the transfer failed.
-        t1 = 2
+        transferResult = 2
         Dim blockvar As UnitBlock
 
         If Not TerminateRun Then
 
             Dim profileCmd As Object
             profileCmd = CreateObject("AspenTech.ATUDataManager.DataManager.38.0")
-            With profileCmd
-                'pass value by reference
-                t1 = profileCmd.CombinedTransferOnline(t1)
-            End With
-            If t1 = 1 Then
+            'pass value by reference
+            transferResult = profileCmd.CombinedTransferOnline(transferResult)
+            If transferResult = 1 Then
                 MsgBox("The transfer completed sucessfully but profile data was out of data with respect to current time.So default was used")
-            ElseIf t1 = 2 Then
+            ElseIf transferResult = 2 Then
                 MsgBox("The transfer to the optimiser failed")
             End If
 
@@ -929,7 +924,7 @@ Public Class SteamSystem
 
         Dim strm As ACMStrm
         Dim ACMVar As ACMVar
-        Dim messge As String
+        Dim message As String
         Dim hasError As Boolean = False
         Dim Period As Integer
 
@@ -937,7 +932,6 @@ Public Class SteamSystem
         Dim blockID As String
         Dim Flow As Double
         Dim ResultType As String
-        Dim BVValue As Double
         Dim VarPath As String
         Dim equipName As String
         Dim PortKey As String
@@ -1025,9 +1019,9 @@ Public Class SteamSystem
                             hasError = True
                             steamSysOle.TextToLogger("ERRORS !!!" & vbCrLf)
                         End If
-                        messge = String.Format("Error In balance {0} Of {1}", portID, equipName)
-                        steamSysOle.TextToLogger(messge)
-                        ErrorList.Add(messge)
+                        message = String.Format("Error In balance {0} Of {1}", portID, equipName)
+                        steamSysOle.TextToLogger(message)
+                        ErrorList.Add(message)
                     End If
 
                 ElseIf ResultType = "Strm" Then
@@ -1047,9 +1041,8 @@ Public Class SteamSystem
 
                     Dim keyBV As String = String.Format("{0}.{1}", equipName, PortKey)
                     If FlowVars.ContainsKey(keyBV) Then
-                        BVValue = Flow
                         ACMVar = FlowVars.Item(keyBV)
-                        ACMVar.value = BVValue
+                        ACMVar.value = Flow
                         ' Binary results are rounded to exactly 0 or 1. Anything with a magnitude
                         ' of 0.001 or more counts as 1, so 0.9996 gives 1 and 0.0004 gives 0.
                         If Math.Abs(ACMVar.value) < 0.001 Then
@@ -1064,10 +1057,8 @@ Public Class SteamSystem
                 ElseIf ResultType = "PDvalue" Then
                     Dim keyPD As String = String.Format("{0}.{1}", equipName, PortKey)
                     If FlowVars.ContainsKey(keyPD) Then
-                        Dim dblPData As Double = Flow
-
                         ACMVar = FlowVars.Item(keyPD)
-                        ACMVar.value = dblPData
+                        ACMVar.value = Flow
                         If Math.Abs(ACMVar.value) < 0.000001 Then
                             ACMVar.value = 0.0
                         End If
@@ -1093,15 +1084,15 @@ Public Class SteamSystem
 
                     'onoff and BV both have result type for records but same name to share the same OptResults table
 
-                    Dim keyOneOff As String = String.Format("{0}.{1}", equipName, PortKey)
-                    If FlowVars.ContainsKey(keyOneOff) Then
+                    Dim keyOnOff As String = String.Format("{0}.{1}", equipName, PortKey)
+                    If FlowVars.ContainsKey(keyOnOff) Then
 
-                        ACMVar = FlowVars.Item(keyOneOff)
+                        ACMVar = FlowVars.Item(keyOnOff)
                         ACMVar.value = Flow
                         If Math.Abs(ACMVar.value) < 0.000001 Then ACMVar.value = 0.0
 
                         ACMVar.ResultsPresent = True
-                        FlowVars.Item(keyOneOff) = ACMVar
+                        FlowVars.Item(keyOnOff) = ACMVar
 
                     End If
 
@@ -1185,9 +1176,7 @@ Public Class SteamSystem
         ' Errors produce a message box only when the application is visible. Otherwise they stay
         ' in ErrorList and the logger.
         If hasError AndAlso steamSysOle.AUIsVisible Then
-
-            If hasError Then MsgBox("Infeasible Optimisation: See Messages")
-
+            MsgBox("Infeasible Optimisation: See Messages")
         End If
 
     End Sub
@@ -1201,7 +1190,7 @@ Public Class SteamSystem
     ''' </summary>
     Private Sub RunParseCalculations()
 
-        Dim ws As Object
+        Dim parser As Object
         Dim i As Integer
         Dim j As Integer
         Dim key As String
@@ -1213,9 +1202,9 @@ Public Class SteamSystem
         Dim eqnType As String
         Dim BlockName As String
         Dim Segment As Integer
-        Dim strOldFracEnter As String
+        Dim placeholder As String
 
-        ws = CreateObject("AspenTech.ATParse.clsEquation.38.0")
+        parser = CreateObject("AspenTech.ATParse.clsEquation.38.0")
 
         For Each kv As KeyValuePair(Of String, String) In ParseLHS
             ID = kv.Key
@@ -1239,8 +1228,8 @@ Public Class SteamSystem
                     While ParseVariables.ContainsKey(key)
 
 
-                        strOldFracEnter = ParseVariables.Item(key)
-                        key = String.Format("{0}.{1}.{2}", BlockName, strOldFracEnter, i)
+                        placeholder = ParseVariables.Item(key)
+                        key = String.Format("{0}.{1}.{2}", BlockName, placeholder, i)
 
                         ' A placeholder with no value for this block and period takes 0.
                         If PDValue.ContainsKey(key) Then
@@ -1253,16 +1242,15 @@ Public Class SteamSystem
                         ' Replace is a plain text replace, so a placeholder that also appears
                         ' inside a longer name changes that name too. The order of the numbered
                         ' parse variables therefore matters.
-                        eqn = eqn.Replace(strOldFracEnter, dblValueStr)
+                        eqn = eqn.Replace(placeholder, dblValueStr)
 
                         j = j + 1
                         key = String.Format("{0}.{1}", ID, j)
                     End While
-                    ws.Equation = eqn
-                    strOldFracEnter = ws.Equation
-                    ws.Solve()
+                    parser.Equation = eqn
+                    parser.Solve()
 
-                    dblValue = ws.Solution
+                    dblValue = parser.Solution
                     SetConsValue(BlockName, eqnType, Segment, i, dblValue)
                     ' Restores the unsubstituted equation so the next period starts from the
                     ' placeholders again.
@@ -1278,14 +1266,12 @@ Public Class SteamSystem
     ''' equation type becomes PortName, and segment 2 becomes PortID "Seg2". Min and Max get the
     ''' same value.
     ''' </summary>
-    Private Sub SetConsValue(ByVal BlockName As String, ByVal VarName As String, ByVal Segment As Integer, ByVal Period As Integer, ByVal Value As Double)
-        Dim blockID As String
+    Private Sub SetConsValue(ByVal BlockName As String, ByVal EqnType As String, ByVal Segment As Integer, ByVal Period As Integer, ByVal Value As Double)
         Dim portID As String
         Dim cmdText As String
-        blockID = BlockName
         portID = String.Format("Seg{0}", Segment)
-        cmdText = (String.Format(CultureInfo.InvariantCulture, "INSERT INTO [OptInput] values({0},'{1}','{1}','{2}','{3}',{4},{4},'{5}')",
-                         Period, SqlText(blockID), SqlText(VarName), portID, Value, "ConsVal"))
+        cmdText = String.Format(CultureInfo.InvariantCulture, "INSERT INTO [OptInput] values({0},'{1}','{1}','{2}','{3}',{4},{4},'{5}')",
+                         Period, SqlText(BlockName), SqlText(EqnType), portID, Value, "ConsVal")
 
         SqlUtility.ExecuteCommand(cmdText, SqlUtility.InterfaceDBConn)
     End Sub
@@ -1305,9 +1291,9 @@ Public Class SteamSystem
         cmdText = String.Format("UPDATE [OptFlags] SET [FlagID]='{0}' WHERE [FlagNumber]=4", SqlText(ACMInit))
         Cmds.Add(cmdText)
         ' Flags 7 and 8 are always reset to No here, whatever the dialog last stored for flag 7.
-        cmdText = String.Format("UPDATE [OptFlags] SET [FlagID]='No' WHERE [FlagNumber]=7")
+        cmdText = "UPDATE [OptFlags] SET [FlagID]='No' WHERE [FlagNumber]=7"
         Cmds.Add(cmdText)
-        cmdText = String.Format("UPDATE [OptFlags] SET [FlagID]='No' WHERE [FlagNumber]=8")
+        cmdText = "UPDATE [OptFlags] SET [FlagID]='No' WHERE [FlagNumber]=8"
         Cmds.Add(cmdText)
         cmdText = String.Format("UPDATE [OptFlags] SET [FlagID]='{0}' WHERE [FlagNumber]=9", SqlText(StartupShutdownForbidden))
         Cmds.Add(cmdText)
@@ -1399,13 +1385,13 @@ Public Class SteamSystem
                 End If
 
                 item.Legend = legend
-                item.defMin = CStr(0)
+                item.defMin = "0"
                 If objType = "OnOff" Or objType = "BV" Then
-                    item.defMax = CStr(1)
+                    item.defMax = "1"
                 Else
                     ' Binary variables get a default range of 0 to 1; all others get 0 to
                     ' 1,000,000.
-                    item.defMax = CStr(1000000)
+                    item.defMax = "1000000"
                 End If
                 varCount += 1
 
@@ -1423,24 +1409,24 @@ Public Class SteamSystem
         'gets range of ports for a block, without marginal costs and model vars
 
         ValidPorts.Clear()
-        Dim vardict As New List(Of String)
-        GetAllFlowVarInBlock(blkName, vardict)
-        For Each vr As String In vardict
+        Dim flowVarKeys As New List(Of String)
+        GetAllFlowVarInBlock(blkName, flowVarKeys)
+        For Each vr As String In flowVarKeys
             If Not (vr.Contains("MarginalCost") Or vr.Contains("MVvalue")) Then
                 ValidPorts.Add(vr)
             End If
         Next
     End Sub
 
-    Private Sub GetAllFlowVarInBlock(ByVal blkName As String, ByRef VarNames As List(Of String))
+    Private Sub GetAllFlowVarInBlock(ByVal blkName As String, ByRef FlowVarKeys As List(Of String))
         'gets the keys of all flow variables of a block
-        VarNames.Clear()
+        FlowVarKeys.Clear()
 
         For Each kv As KeyValuePair(Of String, ACMVar) In FlowVars
             ' This matches on the variable's BlockName against the block path. Each block makes a
             ' full scan of FlowVars.
             If kv.Value.BlockName = blkName Then
-                VarNames.Add(kv.Key)
+                FlowVarKeys.Add(kv.Key)
 
             End If
 
