@@ -97,12 +97,12 @@ Public Class OptDlg
 		adapter.Fill(mpsDB)
 
 		Try
-			Using SR As New StreamWriter(newLogFilePath)
+			Using writer As New StreamWriter(newLogFilePath)
 				Dim lnData As String
 
-				Using sr2 As New StreamReader(logFilePath)
-					Do While sr2.Peek() >= 0
-						lnData = sr2.ReadLine()
+				Using reader As New StreamReader(logFilePath)
+					Do While reader.Peek() >= 0
+						lnData = reader.ReadLine()
 						If lnData.StartsWith("column", StringComparison.CurrentCultureIgnoreCase) Then
 							Dim mpsName = lnData
 							' Drops the "column " prefix, e.g. "column BlckOxB1  " gives "BlckOxB1
@@ -122,14 +122,9 @@ Public Class OptDlg
 							If foundRows.Length > 0 Then
 								' If several rows share a name, the last one wins.
 								Dim row = foundRows(foundRows.Length - 1)
-								Dim blockName As String
-								Dim portName As String
 								Dim blockID As String = CStr(row("BlockID"))
 								Dim portID As String = CStr(row("PortID"))
 								Dim timePeriod As String = CStr(row("TimePeriod"))
-								Dim rowMPSname As String = CStr(row("MPSname"))
-								blockName = blockID
-								portName = portID
 								Dim tstep = timePeriod.TrimEnd()
 								Dim stepText As String
 								If (tstep = String.Empty) Then
@@ -139,12 +134,12 @@ Public Class OptDlg
 								End If
 								' For example, "B1 P2 for 3 in period 3"; a blank period drops the
 								' " for" part.
-								Dim aupName = String.Format("{0} {1}{2} in period {3}", blockName, portName, stepText, timePeriod)
+								Dim aupName = String.Format("{0} {1}{2} in period {3}", blockID, portID, stepText, timePeriod)
 								lnData = lnData.Replace(stdMPSname, aupName)
 							End If
 						End If
 						' Every line is copied, changed or not, so the log keeps its full length.
-						SR.WriteLine(lnData)
+						writer.WriteLine(lnData)
 					Loop
 				End Using
 			End Using

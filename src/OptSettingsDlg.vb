@@ -291,8 +291,8 @@ Public Class OptSettingsDlg
                 MsgBox("Enter a number.", MsgBoxStyle.Exclamation)
             End If
         ElseIf DataType.FullName = GetType(Double).FullName Then
-            Dim IntegerVar As Double
-            If Double.TryParse(Text, IntegerVar) Then
+            Dim DoubleVar As Double
+            If Double.TryParse(Text, DoubleVar) Then
                 ValidatingText = True
             Else
                 MsgBox("Enter a number.", MsgBoxStyle.Exclamation)
